@@ -52,16 +52,10 @@ Public Class FontLibrary
     Public Shared Function EnumerateFontFiles(folder As String, recursive As Boolean,
                                              ct As CancellationToken) As List(Of String)
         Dim result As New List(Of String)
-        ' AttributesToSkip = None also lists hidden and system files, which are skipped by
-        ' default.
-        Dim opts As New EnumerationOptions With {
-            .RecurseSubdirectories = recursive,
-            .IgnoreInaccessible = True,
-            .AttributesToSkip = FileAttributes.None,
-            .MatchCasing = MatchCasing.CaseInsensitive
-        }
+        ' Hidden and system files are listed too. An inaccessible folder ends the listing, and
+        ' the files found before it are kept.
         Try
-            For Each f In Directory.EnumerateFiles(folder, "*.*", opts)
+            For Each f In Directory.EnumerateFiles(folder, "*", If(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
                 ' On cancel the partial list is returned; the cancelled token then stops the
                 ' parallel read in Scan.
                 If ct.IsCancellationRequested Then Exit For

@@ -63,6 +63,12 @@ Public Class FaceInfo
     Public Property ErrorText As String = ""
 End Class
 
+Public Class ValidationCheck
+    Public Property Name As String
+    Public Property Result As String
+    Public Property Detail As String
+End Class
+
 Public Class AxisInfo
     Public Property Tag As String
     Public Property Min As Double

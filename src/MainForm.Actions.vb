@@ -63,7 +63,7 @@ Partial Public Class MainForm
                         File.WriteAllText(Path.Combine(_dataDir, "settings.json"), [Str](req, "data"), New UTF8Encoding(False))
 
                     Case "pick-folder"
-                        Using dlg As New FolderBrowserDialog With {.Description = "Choose a folder that contains fonts (sub-folders are included)", .UseDescriptionForTitle = True}
+                        Using dlg As New FolderBrowserDialog With {.Description = "Choose a folder that contains fonts (sub-folders are included)"}
                             If dlg.ShowDialog(Me) = DialogResult.OK Then
                                 Post(New With {.type = "folder-picked", .path = dlg.SelectedPath})
                             End If

@@ -323,7 +323,7 @@ Public NotInheritable Class SfntFont
                 rank = If(platform = 3 AndAlso language = &H409, 100,
                       If(platform = 3, 80, 60))
             ElseIf platform = 1 AndAlso encoding = 0 Then
-                text = System.Text.Encoding.Latin1.GetString(nm, CInt(offset), length)
+                text = System.Text.Encoding.GetEncoding(28591).GetString(nm, CInt(offset), length)
                 rank = If(language = 0, 40, 20)
             Else
                 Continue For
