@@ -31,10 +31,10 @@ Module TestFiles
         Next
         For Each body In bodies
             Dim base = file.Count
-            Dim numTables = body(4) * 256 + body(5)
+            Dim numTables = FontPreviewerPP.BigEndianReader.ReadUInt16(body, 4)
             For t = 0 To numTables - 1
                 Dim rec = 12 + t * 16 + 8
-                Dim moved = BigEndian(4, BitConverter.ToUInt32(body.Skip(rec).Take(4).Reverse().ToArray(), 0) + CLng(base))
+                Dim moved = BigEndian(4, FontPreviewerPP.BigEndianReader.ReadUInt32(body, rec) + CLng(base))
                 Array.Copy(moved, 0, body, rec, 4)
             Next
             file.AddRange(body)
