@@ -182,7 +182,7 @@ Public Class FontLibrary
 
     Private Shared Function IsUnderAny(p As String, dirs As List(Of String)) As Boolean
         For Each d In dirs
-            If p.StartsWith(d, StringComparison.OrdinalIgnoreCase) Then Return True
+            If p.StartsWith(d & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Return True
         Next
         Return False
     End Function

@@ -738,7 +738,8 @@ Public NotInheritable Class SfntFont
                         AddCheck("loca table size", "fail", "loca is " & rt.Length & " bytes; " & nEntries & " needed for " & numGlyphs & " glyphs")
                     Else
                         AddCheck("loca table size", "pass", "Covers all glyphs")
-                        If rt.Length <= 8 * 1024 * 1024 Then
+                        ' A loca running past the end of the file is reported above and not read.
+                        If rt.Length <= 8 * 1024 * 1024 AndAlso rt.Offset + rt.Length <= fileLen Then
                             Dim ld = ReadTable(fs, d, "loca", 8 * 1024 * 1024)
                             Dim prev = 0L
                             Dim ascending = True

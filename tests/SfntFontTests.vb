@@ -46,6 +46,14 @@ Public Class SfntFontTests
         Dim cut = WriteFile(Path.Combine(NewFolder(), "cut.ttf"), bytes.Take(bytes.Length \ 2).ToArray())
         Assert.Equal("fail", SfntFont.Validate(cut, -1).Single(Function(c) c.Name = "Tables inside file").Result)
 
+        ' The same font stored with loca last and the file cut off before it.
+        For t = 0 To BigEndianReader.ReadUInt16(bytes, 4) - 1
+            If BigEndianReader.Tag4(bytes, 12 + t * 16) = "loca" Then Array.Copy(BigEndian(4, bytes.Length), 0, bytes, 12 + t * 16 + 8, 4)
+        Next
+        Dim noLoca = SfntFont.Validate(WriteFile(Path.Combine(NewFolder(), "noloca.ttf"), bytes), -1)
+        Assert.DoesNotContain(noLoca, Function(c) c.Name = "Read file")
+        Assert.Contains(noLoca, Function(c) c.Name = "Table checksums")
+
         Dim ttc = MakeCollection(Path.Combine(NewFolder(), "pair.ttc"), Sans, Mono)
         Dim outside = SfntFont.Validate(ttc, 2).Single()
         Assert.Equal("Collection face index", outside.Name)
