@@ -173,8 +173,7 @@ Public NotInheritable Class SfntFont
             ' macStyle bit 0 is bold, bit 1 italic.
             f.Bold = (style And 1) <> 0
             f.Italic = (style And 2) <> 0
-            Dim rev = BigEndianReader.Fixed(head, 4)
-            f.Version = rev.ToString("0.###", System.Globalization.CultureInfo.InvariantCulture)
+            f.Version = BigEndianReader.Fixed(head, 4).ToString("0.###", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         ' --- maxp: glyph count ---
@@ -356,10 +355,8 @@ Public NotInheritable Class SfntFont
         Dim byName = ReadNameRecords(ReadTable(fs, dir, "name", 1 * 1024 * 1024))
 
         Dim s As String = Nothing
-        Dim fam = If(byName.TryGetValue(16, s), s, If(byName.TryGetValue(1, s), s, ""))
-        Dim sub_ = If(byName.TryGetValue(17, s), s, If(byName.TryGetValue(2, s), s, ""))
-        f.Family = fam
-        f.Style = sub_
+        f.Family = If(byName.TryGetValue(16, s), s, If(byName.TryGetValue(1, s), s, ""))
+        f.Style = If(byName.TryGetValue(17, s), s, If(byName.TryGetValue(2, s), s, ""))
         If byName.TryGetValue(4, s) Then f.FullName = s
         If byName.TryGetValue(6, s) Then f.PsName = s
         ' Name ID 5 overrides the head revision set earlier, and its "Version " prefix is dropped,
@@ -816,12 +813,12 @@ Public NotInheritable Class SfntFont
 
                 ' --- table checksums ---
                 Dim badSum As New List(Of String)()
-                Dim unchecked_ As Integer = 0
+                Dim skipped As Integer = 0
                 For Each rt As TableRec In d.Values
                     ' Tables running past the end are already reported above and are not summed.
                     If rt.Offset + rt.Length <= fileLen Then
                         If rt.Length > 24 * 1024 * 1024 Then
-                            unchecked_ += 1
+                            skipped += 1
                             Continue For
                         End If
                         Dim tb = ReadTable(fs, d, rt.Tag, 24 * 1024 * 1024)
@@ -848,7 +845,7 @@ Public NotInheritable Class SfntFont
                     End If
                 Next
                 If badSum.Count = 0 Then
-                    AddCheck("Table checksums", "pass", "All checked tables match their directory checksum" & If(unchecked_ > 0, " (" & unchecked_ & " very large table(s) skipped)", ""))
+                    AddCheck("Table checksums", "pass", "All checked tables match their directory checksum" & If(skipped > 0, " (" & skipped & " very large table(s) skipped)", ""))
                 Else
                     AddCheck("Table checksums", "warn", "Checksum mismatch in: " & String.Join(", ", badSum) & ". Many working fonts have stale checksums, so this alone is not proof of damage")
                 End If
@@ -930,9 +927,9 @@ Public NotInheritable Class SfntFont
                     fs.Position = o
                     Dim total = 0
                     While total < len
-                        Dim n2 = fs.Read(b, total, len - total)
-                        If n2 <= 0 Then Exit While
-                        total += n2
+                        Dim n = fs.Read(b, total, len - total)
+                        If n <= 0 Then Exit While
+                        total += n
                     End While
                     ' Each iteration moves the stream back into the directory to patch an offset,
                     ' so the write position must be restored to the table data area before copying
