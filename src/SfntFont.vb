@@ -130,10 +130,10 @@ Public NotInheritable Class SfntFont
         If rt.Offset < 0 OrElse rt.Offset >= fs.Length Then Return Nothing
         ' Clamped to the declared length, maxLen and the bytes left in the file, e.g. 100 declared
         ' bytes at offset 950 of a 1000-byte file give 50.
-        Dim len As Long = Math.Min(Math.Min(CLng(rt.Length), maxLen), fs.Length - CLng(rt.Offset))
+        Dim len As Long = Math.Min(Math.Min(rt.Length, maxLen), fs.Length - rt.Offset)
         If len <= 0 Then Return New Byte(-1) {}
         Dim b As Byte() = New Byte(CInt(len) - 1) {}
-        fs.Position = CLng(rt.Offset)
+        fs.Position = rt.Offset
         Dim total = 0
         While total < b.Length
             Dim n = fs.Read(b, total, b.Length - total)
@@ -459,8 +459,8 @@ Public NotInheritable Class SfntFont
                 If rng = 0 Then
                     raw.Add(scv)
                     raw.Add(ecv)
-                    Dim hi = CType((ecv + delta) And &HFFFF, Integer)
-                    Dim lo = CType((scv + delta) And &HFFFF, Integer)
+                    Dim hi = (ecv + delta) And &HFFFF
+                    Dim lo = (scv + delta) And &HFFFF
                     If hi > maxGid Then maxGid = hi
                     If lo > maxGid Then maxGid = lo
                 Else
@@ -474,7 +474,7 @@ Public NotInheritable Class SfntFont
                         Dim gid = If(idx + 2 <= cm.Length, BigEndianReader.ReadUInt16(cm, idx), 0)
                         ' idDelta is added only to non-zero glyph indices, modulo 65536; a zero
                         ' from the glyph array stays "missing glyph".
-                        If gid <> 0 Then gid = CType((gid + delta) And &HFFFF, Integer)
+                        If gid <> 0 Then gid = (gid + delta) And &HFFFF
                         If gid > maxGid Then maxGid = gid
                         ' Codepoints mapping to glyph 0 split the segment into runs, e.g.
                         ' 0x41..0x44 with glyphs 5, 0, 6, 7 give [0x41,0x41] and [0x43,0x44].
@@ -538,10 +538,10 @@ Public NotInheritable Class SfntFont
         ' The indexer throws if the tag is absent; callers check ContainsKey first.
         Dim rt As TableRec = dir(tag)
         If rt.Offset >= fs.Length Then Return Nothing
-        Dim len As Long = Math.Min(CLng(rt.Length), fs.Length - CLng(rt.Offset))
+        Dim len As Long = Math.Min(rt.Length, fs.Length - rt.Offset)
         If len < 10 Then Return Nothing
         Dim head As Byte() = New Byte(9) {}
-        fs.Position = CLng(rt.Offset)
+        fs.Position = rt.Offset
         fs.Read(head, 0, 10)
         Dim scriptOff = BigEndianReader.ReadUInt16(head, 4)
         Dim featOff = BigEndianReader.ReadUInt16(head, 6)
@@ -554,7 +554,7 @@ Public NotInheritable Class SfntFont
         End If
         need = Math.Min(need, 4 * 1024 * 1024)
         Dim b As Byte() = New Byte(CInt(need) - 1) {}
-        fs.Position = CLng(rt.Offset)
+        fs.Position = rt.Offset
         Dim total = 0
         While total < b.Length
             Dim n = fs.Read(b, total, b.Length - total)
@@ -740,7 +740,7 @@ Public NotInheritable Class SfntFont
                             Dim ld = ReadTable(fs, d, "loca", 8 * 1024 * 1024)
                             Dim prev = 0L
                             Dim ascending = True
-                            Dim glyfLen = CLng(d("glyf").Length)
+                            Dim glyfLen = d("glyf").Length
                             For g = 0 To numGlyphs
                                 ' Short entries store the offset divided by two, hence the
                                 ' multiplication.
