@@ -114,8 +114,9 @@ Partial Public Class MainForm
         If _webView.CoreWebView2 Is Nothing Then Return
         Dim msg = JsonSerializer.Serialize(payload, _json)
         ' Scan progress arrives from a worker thread, and the WebView may only be called on the UI
-        ' thread. Those posts are queued there with BeginInvoke and keep their order.
-        If InvokeRequired Then BeginInvoke(Sub() _webView.CoreWebView2.PostWebMessageAsString(msg)) Else _webView.CoreWebView2.PostWebMessageAsString(msg)
+        ' thread. Every post is queued there with BeginInvoke, so worker posts keep their order
+        ' with the UI thread's own.
+        BeginInvoke(Sub() _webView.CoreWebView2.PostWebMessageAsString(msg))
     End Sub
 
 #End Region
