@@ -1,5 +1,3 @@
-Imports System.Collections.Concurrent
-
 Friend Class TableRec
     Public Tag As String
     Public Checksum As UInteger
@@ -41,7 +39,7 @@ Public Module BigEndianReader
     ''' <summary>
     ''' 16.16 fixed point: 0x00018000 gives 98304 / 65536 = 1.5, and 0xFFFF0000 gives -1.
     ''' </summary>
-    Public Function Fixed(b As Byte(), o As Int32) As Double
+    Public Function Fixed(b As Byte(), o As Integer) As Double
         Return ReinterpretAsInt32(ReadUInt32(b, o)) / 65536.0R
     End Function
 End Module

@@ -1,7 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.IO
 Imports System.Threading
-Imports System.Threading.Tasks
 
 ''' <summary>Outcome of one Scan.</summary>
 Public Class ScanStats

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Text.Json
 Imports System.Text.Json.Nodes

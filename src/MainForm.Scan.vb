@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Threading
-Imports Microsoft.Web.WebView2.Core
 
 Partial Public Class MainForm
 

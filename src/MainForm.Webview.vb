@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.Json
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
 

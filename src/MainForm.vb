@@ -1,9 +1,6 @@
-Imports System.Drawing.Drawing2D
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports System.Text
 Imports System.Text.Json
-Imports System.Text.Json.Nodes
 Imports System.Threading
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms

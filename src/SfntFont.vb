@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text
 
 ''' <summary>
 ''' Reads TrueType/OpenType font files, both single-face files and .ttc
@@ -394,7 +393,7 @@ Public NotInheritable Class SfntFont
             ' 12, other Unicode format 12, Windows BMP format 4, and Unicode format 4.
             If pid = 3 AndAlso sid = 10 AndAlso fmt = 12 Then
                 q = 100
-            ElseIf (pid = 0 AndAlso (sid = 4 OrElse sid = 6) AndAlso fmt = 12) Then
+            ElseIf pid = 0 AndAlso (sid = 4 OrElse sid = 6) AndAlso fmt = 12 Then
                 q = 90
             ElseIf pid = 3 AndAlso sid = 1 AndAlso fmt = 4 Then
                 q = 70
@@ -729,7 +728,7 @@ Public NotInheritable Class SfntFont
                 If d.ContainsKey("glyf") AndAlso d.ContainsKey("loca") AndAlso numGlyphs > 0 Then
                     ' loca holds numGlyphs + 1 entries, e.g. 100 glyphs need 202 bytes with short
                     ' offsets or 404 with long ones.
-                    Dim nEntries = CLng(numGlyphs + 1) * (If(loca32 = 0, 2, 4))
+                    Dim nEntries = CLng(numGlyphs + 1) * If(loca32 = 0, 2, 4)
                     Dim rt = d("loca")
                     If rt.Length < nEntries Then
                         AddCheck("loca table size", "fail", "loca is " & rt.Length & " bytes; " & nEntries & " needed for " & numGlyphs & " glyphs")
@@ -938,7 +937,7 @@ Public NotInheritable Class SfntFont
                     ms.Write(b, 0, len)
                     ' Pads to a 4-byte boundary, e.g. length 5 gets 3 zero bytes; the directory
                     ' length keeps the unpadded value.
-                    Dim pad = (((len + 3) And Not 3) - len)
+                    Dim pad = ((len + 3) And Not 3) - len
                     If pad > 0 Then ms.Write(New Byte(pad - 1) {}, 0, pad)
                     ' Renumber the copied table's offset in the face directory.
                     ms.Position = recPos + i * 16 + 8
