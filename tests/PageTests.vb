@@ -40,7 +40,11 @@ Public Class ProgramFixture
     ''' <summary>Waits up to 30 s for a JavaScript condition to hold in the page.</summary>
     Public Async Function WaitUntil(condition As String) As Task
         For i = 1 To 150
-            If Await Core.ExecuteScriptAsync("!!(" & condition & ")") = "true" Then Return
+            Try
+                If Await Core.ExecuteScriptAsync("!!(" & condition & ")") = "true" Then Return
+            Catch ex As InvalidOperationException
+                ' A page reloading meanwhile answers "Inspected target navigated or closed".
+            End Try
             Await Task.Delay(200)
         Next
         Assert.Fail("Still false after 30 s: " & condition)
